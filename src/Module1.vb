@@ -357,6 +357,11 @@ Module Module1
             ret = mySapModel.Results.Setup.SetCaseSelectedForOutput(modal, True)
             ret = mySapModel.Results.ModalPeriod(modeNumbern, modeNames, modeStepType, modeNumber, modePeriod, modeFrequency, modeCircFreq, modeEigenValue)
 
+            If ret <> 0 Then
+                Console.WriteLine("ERROR: Cannot get modal periods. Exiting...")
+                GoTo EndExec
+            End If
+
             ' TrimEnd strips any trailing '.', 'c', 's' or 'v' characters one at a time, not the
             ' ".csv" suffix as a unit; "C:\test.s2k" is left as is and gives
             ' "C:\test.s2k-PERIODS.csv". The name comes from the raw first argument, not from the

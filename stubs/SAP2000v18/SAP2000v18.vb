@@ -1,7 +1,8 @@
 ' Stand-in for SAP2000 v18's API assembly (namespace SAP2000v18). SAP2000 is a whole structural
 ' analysis application that cannot be had here, so this plain stand-in runs no solver: it reads a
 ' model written in the text form of SAP2000's .s2k files and hands back the results that the file
-' holds. Only the members that sapRunner calls are here; each call returns 0 for success.
+' holds. Only the members that sapRunner calls are here; each call returns 0 for success. ModalPeriod
+' fails, leaving its arrays as they were, when no selected and analysed case has modal periods.
 '
 ' Model format: a line TABLE:  "NAME" starts a table; each following non-blank line is one row of
 ' Field=Value pairs separated by spaces. Tables: CASE STATUS (Case, Status), LINKS (Link),
@@ -202,6 +203,7 @@ Public Class cAnalysisResults
 
     Public Function ModalPeriod(ByRef numberResults As Integer, ByRef loadCase As String(), ByRef stepType As String(), ByRef stepNum As Double(), ByRef period As Double(), ByRef frequency As Double(), ByRef circFreq As Double(), ByRef eigenValue As Double()) As Integer
         Dim rows = Model.Output("MODAL PERIODS")
+        If rows.Count = 0 Then Return 1
         numberResults = rows.Count
         loadCase = Texts(rows, "Case") : stepType = Same(rows, "Mode")
         stepNum = Values(rows, "Mode")

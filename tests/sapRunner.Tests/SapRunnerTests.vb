@@ -93,10 +93,11 @@ Case=MODAL Mode=2 Period=0.25
 
     <Fact>
     Public Sub DoesNotRunTheAnalysisAgainWhenTheTHCaseHasResults()
+        ' The modal case is left unanalysed, so asking for its periods ends the run.
         Dim path = Model(4, 1)
-        Run(Install, path, "-l", "TH", "-m", "MODAL")
-        Assert.Equal(3, IO.File.ReadAllLines(path & "-LINKS.csv").Length)
-        Assert.Equal({"Mode;Period;Frequency;"}, IO.File.ReadAllLines(path & "-PERIODS.csv"))
+        Dim output = Run(Install, path, "-l", "TH", "-m", "MODAL")
+        Assert.EndsWith("ERROR: Cannot get modal periods. Exiting..." & Environment.NewLine & "Execution ended." & Environment.NewLine, output)
+        Assert.False(IO.File.Exists(path & "-PERIODS.csv"))
     End Sub
 
     <Fact>
