@@ -14,7 +14,7 @@ Module Module1
         Dim ret As Long = 0
         ' Per-link deformation and force histories keyed by link name. After the force lists are
         ' pruned, entry i of every list in U and F refers to the same output step as time(i).
-        Dim linkSelector As New Dictionary(Of String, U)
+        Dim linkDeformations As New Dictionary(Of String, U)
         Dim linkForces As New Dictionary(Of String, F)
         Dim time As New List(Of Double)
 
@@ -285,7 +285,7 @@ Module Module1
             ' output step, which the time column relies on. Everything here must finish before
             ' ApplicationExit, since the export reads only the copied lists.
             For resulti = 0 To linkNamesn - 1
-                linkSelector.Add(linkNames(resulti), New U)
+                linkDeformations.Add(linkNames(resulti), New U)
                 linkForces.Add(linkNames(resulti), New F)
 
                 ret = mySapModel.Results.LinkDeformation(linkNames(resulti), eItemTypeElm.ObjectElm, resultn, linkObj, linkElm, linkLoadCase, linkStepType, linkStepNum, linkU1, linkU2, linkU3, linkR1, linkR2, linkR3)
@@ -294,12 +294,12 @@ Module Module1
                     Console.WriteLine("ERROR: Cannot get U-links. Exiting...")
                     GoTo EndExec
                 End If
-                linkSelector(linkNames(resulti)).U1 = linkU1.ToList
-                linkSelector(linkNames(resulti)).U2 = linkU2.ToList
-                linkSelector(linkNames(resulti)).U3 = linkU3.ToList
-                linkSelector(linkNames(resulti)).R1 = linkR1.ToList
-                linkSelector(linkNames(resulti)).R2 = linkR2.ToList
-                linkSelector(linkNames(resulti)).R3 = linkR3.ToList
+                linkDeformations(linkNames(resulti)).U1 = linkU1.ToList
+                linkDeformations(linkNames(resulti)).U2 = linkU2.ToList
+                linkDeformations(linkNames(resulti)).U3 = linkU3.ToList
+                linkDeformations(linkNames(resulti)).R1 = linkR1.ToList
+                linkDeformations(linkNames(resulti)).R2 = linkR2.ToList
+                linkDeformations(linkNames(resulti)).R3 = linkR3.ToList
 
                 ' save only time reference
                 If timeOrd Then
@@ -398,12 +398,12 @@ Module Module1
             Dim significantLink As New Dictionary(Of String, Integer)
 
             For linkidx = 0 To linkNamesn - 1
-                significantLink.Add(linkNames(linkidx) & "_1", If((Math.Max(linkForces(linkNames(linkidx)).P.Max, -linkForces(linkNames(linkidx)).P.Min) > 0) And (Math.Max(linkSelector(linkNames(linkidx)).U1.Max, -linkSelector(linkNames(linkidx)).U1.Min) > 0), 1, 0))
-                significantLink.Add(linkNames(linkidx) & "_2", If((Math.Max(linkForces(linkNames(linkidx)).V2.Max, -linkForces(linkNames(linkidx)).V2.Min) > 0) And (Math.Max(linkSelector(linkNames(linkidx)).U2.Max, -linkSelector(linkNames(linkidx)).U2.Min) > 0), 1, 0))
-                significantLink.Add(linkNames(linkidx) & "_3", If((Math.Max(linkForces(linkNames(linkidx)).V3.Max, -linkForces(linkNames(linkidx)).V3.Min) > 0) And (Math.Max(linkSelector(linkNames(linkidx)).U3.Max, -linkSelector(linkNames(linkidx)).U3.Min) > 0), 1, 0))
-                significantLink.Add(linkNames(linkidx) & "_4", If((Math.Max(linkForces(linkNames(linkidx)).T.Max, -linkForces(linkNames(linkidx)).T.Min) > 0) And (Math.Max(linkSelector(linkNames(linkidx)).R1.Max, -linkSelector(linkNames(linkidx)).R1.Min) > 0), 1, 0))
-                significantLink.Add(linkNames(linkidx) & "_5", If((Math.Max(linkForces(linkNames(linkidx)).M2.Max, -linkForces(linkNames(linkidx)).M2.Min) > 0) And (Math.Max(linkSelector(linkNames(linkidx)).R2.Max, -linkSelector(linkNames(linkidx)).R2.Min) > 0), 1, 0))
-                significantLink.Add(linkNames(linkidx) & "_6", If((Math.Max(linkForces(linkNames(linkidx)).M3.Max, -linkForces(linkNames(linkidx)).M3.Min) > 0) And (Math.Max(linkSelector(linkNames(linkidx)).R3.Max, -linkSelector(linkNames(linkidx)).R3.Min) > 0), 1, 0))
+                significantLink.Add(linkNames(linkidx) & "_1", If((Math.Max(linkForces(linkNames(linkidx)).P.Max, -linkForces(linkNames(linkidx)).P.Min) > 0) And (Math.Max(linkDeformations(linkNames(linkidx)).U1.Max, -linkDeformations(linkNames(linkidx)).U1.Min) > 0), 1, 0))
+                significantLink.Add(linkNames(linkidx) & "_2", If((Math.Max(linkForces(linkNames(linkidx)).V2.Max, -linkForces(linkNames(linkidx)).V2.Min) > 0) And (Math.Max(linkDeformations(linkNames(linkidx)).U2.Max, -linkDeformations(linkNames(linkidx)).U2.Min) > 0), 1, 0))
+                significantLink.Add(linkNames(linkidx) & "_3", If((Math.Max(linkForces(linkNames(linkidx)).V3.Max, -linkForces(linkNames(linkidx)).V3.Min) > 0) And (Math.Max(linkDeformations(linkNames(linkidx)).U3.Max, -linkDeformations(linkNames(linkidx)).U3.Min) > 0), 1, 0))
+                significantLink.Add(linkNames(linkidx) & "_4", If((Math.Max(linkForces(linkNames(linkidx)).T.Max, -linkForces(linkNames(linkidx)).T.Min) > 0) And (Math.Max(linkDeformations(linkNames(linkidx)).R1.Max, -linkDeformations(linkNames(linkidx)).R1.Min) > 0), 1, 0))
+                significantLink.Add(linkNames(linkidx) & "_5", If((Math.Max(linkForces(linkNames(linkidx)).M2.Max, -linkForces(linkNames(linkidx)).M2.Min) > 0) And (Math.Max(linkDeformations(linkNames(linkidx)).R2.Max, -linkDeformations(linkNames(linkidx)).R2.Min) > 0), 1, 0))
+                significantLink.Add(linkNames(linkidx) & "_6", If((Math.Max(linkForces(linkNames(linkidx)).M3.Max, -linkForces(linkNames(linkidx)).M3.Min) > 0) And (Math.Max(linkDeformations(linkNames(linkidx)).R3.Max, -linkDeformations(linkNames(linkidx)).R3.Min) > 0), 1, 0))
             Next
 
             Dim sw As New System.IO.StreamWriter(My.Application.CommandLineArgs(0).TrimEnd(".csv".ToCharArray) & "-LINKS.csv", False)
@@ -455,30 +455,30 @@ Module Module1
                         If significantLink(linkNames(linkidx) & "_1") > 0 Then
                             ' Values use exponent format with ten decimals in the current culture;
                             ' the ';' separator keeps a decimal comma inside a single field.
-                            splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).U1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).P(timeIdx).ToString("E10")
+                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).P(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_2") > 0 Then
-                            splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).U2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V2(timeIdx).ToString("E10")
+                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V2(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_3") > 0 Then
-                            splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).U3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V3(timeIdx).ToString("E10")
+                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V3(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_4") > 0 Then
-                            splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).R1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).T(timeIdx).ToString("E10")
+                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).T(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_5") > 0 Then
-                            splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).R2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M2(timeIdx).ToString("E10")
+                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M2(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_6") > 0 Then
-                            splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).R3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M3(timeIdx).ToString("E10")
+                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M3(timeIdx).ToString("E10")
                         End If
                     Else
-                        splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).U1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).P(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).U2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V2(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).U3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V3(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).R1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).T(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).R2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M2(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkSelector(linkNames(linkidx)).R3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M3(timeIdx).ToString("E10")
+                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).P(timeIdx).ToString("E10")
+                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V2(timeIdx).ToString("E10")
+                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V3(timeIdx).ToString("E10")
+                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).T(timeIdx).ToString("E10")
+                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M2(timeIdx).ToString("E10")
+                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M3(timeIdx).ToString("E10")
                     End If
                 Next
                 sw.WriteLine(splitResult)
