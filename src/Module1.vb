@@ -279,7 +279,7 @@ Module Module1
             ret = mySapModel.Results.Setup.SetOptionNLStatic(2)
 
             ' get link forces results from analysis
-            Dim timeOrd As Boolean = True
+            Dim firstLink As Boolean = True
 
             ' The history options above request step-by-step output, so each result row is one
             ' output step, which the time column relies on. Everything here must finish before
@@ -302,10 +302,10 @@ Module Module1
                 linkDeformations(linkNames(resulti)).R3 = linkR3.ToList
 
                 ' save only time reference
-                If timeOrd Then
+                If firstLink Then
                     'first link is enough to find the time
                     time = linkStepNum.ToList
-                    timeOrd = False
+                    firstLink = False
                 End If
 
                 ret = mySapModel.Results.LinkForce(linkNames(resulti), eItemTypeElm.ObjectElm, resultn, linkObj, linkElm, linkPointElm, linkLoadCase, linkStepType, linkStepNum, linkF1, linkV2, linkV3, linkT, linkM2, linkM3)
