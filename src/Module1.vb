@@ -66,7 +66,7 @@ Module Module1
 
         Dim file As String = ""
 
-        Dim splitResult As String
+        Dim row As String
 
         Dim filterOutput As New Dictionary(Of String, Boolean)
 
@@ -449,39 +449,39 @@ Module Module1
             ' time comes from the first link only, so every link must hold at least time.Count
             ' entries per list or the indexers throw.
             For timeIdx = 0 To time.Count - 1
-                splitResult = time(timeIdx).ToString
+                row = time(timeIdx).ToString
                 For linkidx = 0 To linkNamesn - 1
                     If filterZeroForce Then
                         If significantLink(linkNames(linkidx) & "_1") > 0 Then
                             ' Values use exponent format with ten decimals in the current culture;
                             ' the ';' separator keeps a decimal comma inside a single field.
-                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).P(timeIdx).ToString("E10")
+                            row = row & ";" & linkDeformations(linkNames(linkidx)).U1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).P(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_2") > 0 Then
-                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V2(timeIdx).ToString("E10")
+                            row = row & ";" & linkDeformations(linkNames(linkidx)).U2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V2(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_3") > 0 Then
-                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V3(timeIdx).ToString("E10")
+                            row = row & ";" & linkDeformations(linkNames(linkidx)).U3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V3(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_4") > 0 Then
-                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).T(timeIdx).ToString("E10")
+                            row = row & ";" & linkDeformations(linkNames(linkidx)).R1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).T(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_5") > 0 Then
-                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M2(timeIdx).ToString("E10")
+                            row = row & ";" & linkDeformations(linkNames(linkidx)).R2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M2(timeIdx).ToString("E10")
                         End If
                         If significantLink(linkNames(linkidx) & "_6") > 0 Then
-                            splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M3(timeIdx).ToString("E10")
+                            row = row & ";" & linkDeformations(linkNames(linkidx)).R3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M3(timeIdx).ToString("E10")
                         End If
                     Else
-                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).P(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V2(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).U3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V3(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).T(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M2(timeIdx).ToString("E10")
-                        splitResult = splitResult & ";" & linkDeformations(linkNames(linkidx)).R3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M3(timeIdx).ToString("E10")
+                        row = row & ";" & linkDeformations(linkNames(linkidx)).U1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).P(timeIdx).ToString("E10")
+                        row = row & ";" & linkDeformations(linkNames(linkidx)).U2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V2(timeIdx).ToString("E10")
+                        row = row & ";" & linkDeformations(linkNames(linkidx)).U3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).V3(timeIdx).ToString("E10")
+                        row = row & ";" & linkDeformations(linkNames(linkidx)).R1(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).T(timeIdx).ToString("E10")
+                        row = row & ";" & linkDeformations(linkNames(linkidx)).R2(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M2(timeIdx).ToString("E10")
+                        row = row & ";" & linkDeformations(linkNames(linkidx)).R3(timeIdx).ToString("E10") & ";" & linkForces(linkNames(linkidx)).M3(timeIdx).ToString("E10")
                     End If
                 Next
-                sw.WriteLine(splitResult)
+                sw.WriteLine(row)
             Next
 
             sw.Close()
